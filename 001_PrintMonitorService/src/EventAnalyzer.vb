@@ -1,0 +1,46 @@
+Imports System.Diagnostics.Eventing.Reader
+
+Public Class EventAnalyzer
+
+    Private ReadOnly _logger As Logger
+
+    Public Sub New(logger As Logger)
+        _logger = logger
+    End Sub
+
+    Public Function GetRecentErrors() As List(Of String)
+
+        Dim result As New List(Of String)
+
+        Try
+
+            ' Level 2 selects Error events only, and the query reads the whole operational log
+            ' rather than a time window.
+            Dim query As New EventLogQuery(
+                "Microsoft-Windows-PrintService/Operational",
+                PathType.LogName,
+                "*[System[(Level=2)]]")
+
+            Dim reader As New EventLogReader(query)
+
+            Dim evt = reader.ReadEvent()
+
+            While evt IsNot Nothing
+
+                result.Add($"EventID={evt.Id}")
+
+                evt = reader.ReadEvent()
+
+            End While
+
+        Catch ex As Exception
+            ' Log l'erreur
+            _logger.Write(ex.Message)
+        End Try
+
+        ' If reading fails partway, the events read before the exception are still returned.
+        Return result
+
+    End Function
+
+End Class
