@@ -24,7 +24,7 @@ Namespace System.Management
 
         Public Function [Get]() As ManagementObjectCollection
             Dim match = Wql.Match(_query.Trim())
-            If Not match.Success Then Throw New ManagementException($"Invalid query: {_query}")
+            If Not match.Success Then Throw New ArgumentException($"Invalid query: {_query}")
 
             Dim className = match.Groups("class").Value
             Dim objects = If(HostState.Load()(className)?.AsArray(), New JsonArray()).
@@ -97,19 +97,8 @@ Namespace System.Management
         Public Sub Delete()
             Dim state = HostState.Load()
             Dim items = state(_className).AsArray()
-            Dim stored = items.FirstOrDefault(Function(node) JsonNode.DeepEquals(node, _properties))
-            If stored Is Nothing Then Throw New ManagementException("Not found")
-            items.Remove(stored)
+            items.Remove(items.FirstOrDefault(Function(node) JsonNode.DeepEquals(node, _properties)))
             HostState.Save(state)
-        End Sub
-
-    End Class
-
-    Public Class ManagementException
-        Inherits Exception
-
-        Public Sub New(message As String)
-            MyBase.New(message)
         End Sub
 
     End Class

@@ -177,8 +177,8 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub AtMostTenErrorEventsAreReported()
-        WriteState("Running", errorEvents:=String.Join(",", Enumerable.Range(1, 12).Select(Function(id) $"{{'Id': {id}, 'Level': 2}}")) &
-                                           ", {'Id': 99, 'Level': 4}")
+        WriteState("Running", errorEvents:="{'Id': 99, 'Level': 4}, " &
+                                           String.Join(",", Enumerable.Range(1, 12).Select(Function(id) $"{{'Id': {id}, 'Level': 2}}")))
 
         Dim log = RunOneCycle("Evénements récents")
 
