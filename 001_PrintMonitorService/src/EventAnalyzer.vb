@@ -8,30 +8,32 @@ Public Class EventAnalyzer
         _logger = logger
     End Sub
 
-    Public Function GetRecentErrors() As List(Of String)
+    Public Function GetRecentErrors(minutes As Integer) As List(Of String)
 
         Dim result As New List(Of String)
 
         Try
 
-            ' Level 2 selects Error events only, and the query reads the whole operational log
-            ' rather than a time window.
+            ' Level 2 selects Error events only, and only those of the last given minutes.
             Dim query As New EventLogQuery(
                 "Microsoft-Windows-PrintService/Operational",
                 PathType.LogName,
-                "*[System[(Level=2)]]")
+                $"*[System[(Level=2) and TimeCreated[timediff(@SystemTime) <= {minutes * 60000L}]]]")
 
-            Dim reader As New EventLogReader(query)
+            Using reader As New EventLogReader(query)
 
-            Dim evt = reader.ReadEvent()
+                Dim evt = reader.ReadEvent()
 
-            While evt IsNot Nothing
+                While evt IsNot Nothing
 
-                result.Add($"EventID={evt.Id}")
+                    result.Add($"EventID={evt.Id}")
 
-                evt = reader.ReadEvent()
+                    evt.Dispose()
+                    evt = reader.ReadEvent()
 
-            End While
+                End While
+
+            End Using
 
         Catch ex As Exception
             ' Log l'erreur

@@ -53,10 +53,12 @@ Public Class PrintMonitorWorker
         If Not SpoolerManager.IsRunning() Then
             alert = True
             _logger.Write("Spooler arrêté")
+            MessageMailBody &= "Spooler arrêté" & Environment.NewLine
             Try
                 SpoolerManager.Restart()
 
                 _logger.Write("Spooler redémarré")
+                MessageMailBody &= "Spooler redémarré" & Environment.NewLine
 
             Catch ex As Exception
                 _logger.Write(ex.ToString())
@@ -64,8 +66,8 @@ Public Class PrintMonitorWorker
         Else
             ' Imprimantes bloquées
             Dim BlockedPrinters = _printerAnalyzer.GetBlockedPrinters()
+            ' A printer with jobs raises no alert by itself: it is named when another check raises one.
             If BlockedPrinters.Count > 0 Then
-                alert = True
                 ' Only the printer with the most jobs is reported, even when several printers have
                 ' jobs.
                 Dim mostActive = BlockedPrinters.OrderByDescending(Function(x) x.JobCount).First()
@@ -133,7 +135,7 @@ Public Class PrintMonitorWorker
 
             ' Logs event viewer
 
-            Dim errors = _eventAnalyzer.GetRecentErrors()
+            Dim errors = _eventAnalyzer.GetRecentErrors(_settings.CurrentValue.CheckIntervalMinutes)
             If errors.Count > 0 Then
                 alert = True
                 MessageMailBody &= Environment.NewLine

@@ -22,39 +22,41 @@ Public Class PrinterAnalyzer
         Try
 
             ' --- 1) Analyse des jobs d'impression
-            Dim searchAnalysis As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob")
-            For Each job As ManagementObject In searchAnalysis.Get
+            Using searchAnalysis As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob"), jobs As ManagementObjectCollection = searchAnalysis.Get
+                For Each job As ManagementObject In jobs
 
-                ' A Win32_PrintJob Name has the form "printer, jobId", so the part before the
-                ' first comma is the printer name.
-                Dim printerName As String = job("Name").ToString().Split(","c)(0).Trim()
+                    ' A Win32_PrintJob Name has the form "printer, jobId", so the part before the
+                    ' first comma is the printer name.
+                    Dim printerName As String = job("Name").ToString().Split(","c)(0).Trim()
 
-                Dim owner As String = ""
-                If job("Owner") IsNot Nothing Then
-                    owner = job("Owner").ToString()
-                End If
+                    Dim owner As String = ""
+                    If job("Owner") IsNot Nothing Then
+                        owner = job("Owner").ToString()
+                    End If
 
-                ' Créer l'entrée si elle n'existe pas
-                If Not analysis.ContainsKey(printerName) Then
-                    ' The driver is looked up once per printer, when its first job is seen.
-                    analysis.Add(printerName,
-                        New BlockedPrinterInfo With {
-                            .PrinterName = printerName,
-                            .DriverName = GetDriverName(printerName),
-                            .JobCount = 1,
-                            .Owners = New List(Of String)
-                        })
-                Else
-                    analysis(printerName).JobCount += 1
-                End If
+                    ' Créer l'entrée si elle n'existe pas
+                    If Not analysis.ContainsKey(printerName) Then
+                        ' The driver is looked up once per printer, when its first job is seen.
+                        analysis.Add(printerName,
+                            New BlockedPrinterInfo With {
+                                .PrinterName = printerName,
+                                .DriverName = GetDriverName(printerName),
+                                .JobCount = 1,
+                                .Owners = New List(Of String)
+                            })
+                    Else
+                        analysis(printerName).JobCount += 1
+                    End If
 
-                ' Ajouter l'utilisateur (anti-doublons)
-                If owner <> "" _
-           AndAlso Not analysis(printerName).Owners.Contains(owner) Then
-                    analysis(printerName).Owners.Add(owner)
-                End If
+                    ' Ajouter l'utilisateur (anti-doublons)
+                    If owner <> "" _
+               AndAlso Not analysis(printerName).Owners.Contains(owner) Then
+                        analysis(printerName).Owners.Add(owner)
+                    End If
 
-            Next
+                    job.Dispose()
+                Next
+            End Using
 
         Catch ex As Exception
             ' On a WMI failure, the printers counted so far are still returned.
@@ -79,10 +81,13 @@ Public Class PrinterAnalyzer
             Dim query As String =
             $"SELECT * FROM Win32_Printer WHERE Name='{safeName}'"
 
-            Dim search As New ManagementObjectSearcher(query)
-            For Each printer As ManagementObject In search.Get()
-                Return printer("DriverName").ToString()
-            Next
+            Using search As New ManagementObjectSearcher(query), printers As ManagementObjectCollection = search.Get()
+                For Each printer As ManagementObject In printers
+                    Using printer
+                        Return printer("DriverName").ToString()
+                    End Using
+                Next
+            End Using
 
         Catch ex As Exception
             _logger.Write($"Erreur pilote {printerName} : {ex.Message}")

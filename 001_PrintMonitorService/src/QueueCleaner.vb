@@ -17,17 +17,19 @@ Public Class QueueCleaner
         Try
 
             Dim query = $"SELECT * FROM Win32_PrintJob WHERE JobId={jobId}"
-            Dim search As New ManagementObjectSearcher(query)
 
             ' Every matching job is deleted; when none matches, nothing is logged.
-            For Each job As ManagementObject In search.Get()
-                _logger.Write($"JobId Trouvé : {jobId}")
+            Using search As New ManagementObjectSearcher(query), jobs As ManagementObjectCollection = search.Get()
+                For Each job As ManagementObject In jobs
+                    _logger.Write($"JobId Trouvé : {jobId}")
 
-                job.Delete()
+                    job.Delete()
 
-                _logger.Write($"JobId supprimé : {jobId}")
+                    _logger.Write($"JobId supprimé : {jobId}")
 
-            Next
+                    job.Dispose()
+                Next
+            End Using
 
 
         Catch ex As Exception

@@ -14,10 +14,11 @@ Public Class QueueMonitor
         Dim query As String
 
         query = "SELECT * FROM Win32_PrintJob"
-        Dim searchCount As New ManagementObjectSearcher(query)
 
         ' Counts every job on every printer; WMI errors propagate to the caller.
-        Return searchCount.Get().Count
+        Using searchCount As New ManagementObjectSearcher(query), jobs As ManagementObjectCollection = searchCount.Get()
+            Return jobs.Count
+        End Using
 
     End Function
 
@@ -27,22 +28,25 @@ Public Class QueueMonitor
 
         Try
 
-            Dim search As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob")
+            Using search As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob"), jobs As ManagementObjectCollection = search.Get()
 
-            For Each job As ManagementObject In search.Get()
-                ' TimeSubmitted is a DMTF datetime string, converted here to a local DateTime.
-                Dim Submitted As DateTime = ManagementDateTimeConverter.ToDateTime(job("TimeSubmitted").ToString())
+                For Each job As ManagementObject In jobs
+                    ' TimeSubmitted is a DMTF datetime string, converted here to a local DateTime.
+                    Dim Submitted As DateTime = ManagementDateTimeConverter.ToDateTime(job("TimeSubmitted").ToString())
 
-                result.Add(
-               New PrintJobInfo With {
-                   .JobId = job("JobId"),
-                   .PrinterName = job("Name").ToString(),
-                   .Owner = job("Owner").ToString(),
-                   .DocumentName = job("Document").ToString(),
-                   .Submitted = Submitted
-               })
+                    result.Add(
+                   New PrintJobInfo With {
+                       .JobId = job("JobId"),
+                       .PrinterName = job("Name").ToString().Split(","c)(0).Trim(),
+                       .Owner = job("Owner").ToString(),
+                       .DocumentName = job("Document").ToString(),
+                       .Submitted = Submitted
+                   })
 
-            Next
+                    job.Dispose()
+                Next
+
+            End Using
 
         Catch ex As Exception
             ' If reading fails partway, the jobs read before the error are still returned.

@@ -1,5 +1,6 @@
 ' Stand-in for Windows: WMI's print classes, the arrays "Win32_Printer" and "Win32_PrintJob" in
 ' windows-host.json, queried with the WQL "SELECT * FROM <class> [WHERE <property>=<value>]".
+' It holds no handle, so each Dispose has nothing to release.
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.Globalization
@@ -11,6 +12,7 @@ Imports System.Text.RegularExpressions
 Namespace System.Management
 
     Public Class ManagementObjectSearcher
+        Implements IDisposable
 
         Private Shared ReadOnly Wql As New Regex(
             "^SELECT \* FROM (?<class>\w+)(?: WHERE (?<property>\w+)\s*=\s*(?:(?<number>-?\d+)|'(?<text>(?:[^'\\]|\\.)*)'))?$",
@@ -42,10 +44,13 @@ Namespace System.Management
             Return New ManagementObjectCollection(objects.ToList())
         End Function
 
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
     End Class
 
     Public Class ManagementObjectCollection
-        Implements IEnumerable(Of ManagementObject)
+        Implements IEnumerable(Of ManagementObject), IDisposable
 
         Private ReadOnly _objects As List(Of ManagementObject)
 
@@ -67,9 +72,13 @@ Namespace System.Management
             Return GetEnumerator()
         End Function
 
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+
     End Class
 
     Public Class ManagementObject
+        Implements IDisposable
 
         Private ReadOnly _className As String
         Private ReadOnly _properties As JsonObject
@@ -99,6 +108,9 @@ Namespace System.Management
             Dim items = state(_className).AsArray()
             items.Remove(items.FirstOrDefault(Function(node) JsonNode.DeepEquals(node, _properties)))
             HostState.Save(state)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
     End Class

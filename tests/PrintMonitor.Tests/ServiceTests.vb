@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
 Imports System.Text.Json.Nodes
 Imports System.Threading
 Imports Microsoft.Extensions.Configuration
@@ -44,7 +45,11 @@ Public Class ServiceTests
 
     Private Shared Function Job(printer As String, id As Integer, owner As String, document As String, submitted As Date) As String
         Return $"{{'Name': '{printer}, {id}', 'JobId': {id}, 'Owner': '{owner}', 'Document': '{document}',
-                   'TimeSubmitted': '{submitted.ToUniversalTime():yyyyMMddHHmmss}.000000+000'}}"
+                   'TimeSubmitted': '{Dmtf(submitted)}'}}"
+    End Function
+
+    Private Shared Function Dmtf(time As Date) As String
+        Return $"{time.ToUniversalTime():yyyyMMddHHmmss}.000000+000"
     End Function
 
     Private Shared Function State() As JsonNode
@@ -69,6 +74,16 @@ Public Class ServiceTests
     ''' given changed settings ("Section:Name=value"), until the log shows the expected text; returns the log.
     ''' </summary>
     Private Shared Function RunOneCycle(expected As String, ParamArray changedSettings As String()) As String
+        Using provider = BuildServices(changedSettings)
+            Dim worker = provider.GetRequiredService(Of PrintMonitorWorker)()
+            worker.StartAsync(CancellationToken.None).Wait()
+            Dim log = WaitForLog(expected)
+            worker.StopAsync(CancellationToken.None).Wait()
+            Return log
+        End Using
+    End Function
+
+    Private Shared Function BuildServices(changedSettings As String()) As ServiceProvider
         Dim configuration = New ConfigurationBuilder().
             AddJsonFile(Path.Combine(AppContext.BaseDirectory, "appsettings.json")).
             AddInMemoryCollection(changedSettings.Select(Function(o) o.Split("="c, 2)).
@@ -85,14 +100,7 @@ Public Class ServiceTests
         services.AddSingleton(Of QueueMonitor)()
         services.AddSingleton(Of QueueCleaner)()
         services.AddSingleton(Of PrintMonitorWorker)()
-
-        Using provider = services.BuildServiceProvider()
-            Dim worker = provider.GetRequiredService(Of PrintMonitorWorker)()
-            worker.StartAsync(CancellationToken.None).Wait()
-            Dim log = WaitForLog(expected)
-            worker.StopAsync(CancellationToken.None).Wait()
-            Return log
-        End Using
+        Return services.BuildServiceProvider()
     End Function
 
     <Fact>
@@ -122,7 +130,7 @@ Public Class ServiceTests
         WriteState("Running",
                    printers:="{'Name': 'Compta', 'DriverName': 'HP Universal Printing PCL 6'}, {'Name': 'Accueil', 'DriverName': 'Brother'}",
                    jobs:=String.Join(",", Job("Accueil", 3, "carol", "plan.xlsx", Date.Now),
-                                     Job("Compta", 12, "alice", "a.pdf", Date.Now), Job("Compta", 13, "bob", "b.pdf", Date.Now),
+                                     Job("Compta", 12, "alice", "a.pdf", Date.Now.AddHours(-1)), Job("Compta", 13, "bob", "b.pdf", Date.Now),
                                      Job("Compta", 14, "alice", "c.pdf", Date.Now)))
 
         Dim log = RunOneCycle("Nombre de jobs")
@@ -135,9 +143,22 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub PrinterWithoutWin32PrinterEntryHasUnknownDriver()
-        WriteState("Running", jobs:=Job("Disparue", 5, "alice", "a.pdf", Date.Now))
+        WriteState("Running", jobs:=Job("Disparue", 5, "alice", "a.pdf", Date.Now.AddHours(-1)))
 
         Assert.Contains("Pilote suspect : Inconnu", RunOneCycle("Pilote suspect"))
+    End Sub
+
+    <Fact>
+    Public Sub PrinterWithFreshJobsAloneRaisesNoAlert()
+        WriteState("Running", jobs:=Job("Compta", 12, "alice", "a.pdf", Date.Now))
+
+        ' One check, as ExecuteAsync runs it each cycle; it logs nothing when there is no alert.
+        Using provider = BuildServices({})
+            GetType(PrintMonitorWorker).GetMethod("CheckSpooler", BindingFlags.NonPublic Or BindingFlags.Instance).
+                Invoke(provider.GetRequiredService(Of PrintMonitorWorker)(), Nothing)
+        End Using
+
+        Assert.Equal("", ReadLog())
     End Sub
 
     <Fact>
@@ -176,9 +197,10 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub AtMostTenErrorEventsAreReported()
-        WriteState("Running", errorEvents:="{'Id': 99, 'Level': 4}, " &
-                                           String.Join(",", Enumerable.Range(1, 12).Select(Function(id) $"{{'Id': {id}, 'Level': 2}}")))
+    Public Sub AtMostTenRecentErrorEventsAreReported()
+        WriteState("Running", errorEvents:=$"{{'Id': 99, 'Level': 4, 'TimeCreated': '{Dmtf(Date.Now)}'}}, " &
+                                           $"{{'Id': 98, 'Level': 2, 'TimeCreated': '{Dmtf(Date.Now.AddDays(-20))}'}}, " &
+                                           String.Join(",", Enumerable.Range(1, 12).Select(Function(id) $"{{'Id': {id}, 'Level': 2, 'TimeCreated': '{Dmtf(Date.Now)}'}}")))
 
         Dim log = RunOneCycle("Evénements récents")
 
