@@ -6,4 +6,4 @@ cd "$(dirname "$0")/.."
 mkdir -p 'run/C:\Windows\System32\spool\PRINTERS'
 sed "s/@NOW@/$(date -u +%Y%m%d%H%M%S).000000+000/" stubs/windows-host.json > run/windows-host.json
 cd run
-exec dotnet run --project ../001_PrintMonitorService/src
+exec dotnet run --project ../PrintMonitorService
