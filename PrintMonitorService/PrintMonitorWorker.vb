@@ -9,8 +9,8 @@ Imports PrintMonitorShared
 Public Class PrintMonitorWorker
     Inherits BackgroundService
 
-    Private ReadOnly _settings As IOptionsMonitor(Of PrintMonitorShared.MonitorSettings)
-    Private ReadOnly _mailSettings As IOptionsMonitor(Of PrintMonitorShared.MailSettings)
+    Private ReadOnly _settings As IOptionsMonitor(Of MonitorSettings)
+    Private ReadOnly _mailSettings As IOptionsMonitor(Of MailSettings)
 
     Private ReadOnly _eventAnalyzer As EventAnalyzer
 
@@ -20,8 +20,8 @@ Public Class PrintMonitorWorker
     Private ReadOnly _logger As Logger
 
     Public Sub New(
-                  settings As IOptionsMonitor(Of PrintMonitorShared.MonitorSettings),
-                  mailSettings As IOptionsMonitor(Of PrintMonitorShared.MailSettings),
+                  settings As IOptionsMonitor(Of MonitorSettings),
+                  mailSettings As IOptionsMonitor(Of MailSettings),
                   eventAnalyzer As EventAnalyzer,
                   printerAnalyzer As PrinterAnalyzer,
                   queueMonitor As QueueMonitor,

@@ -21,7 +21,7 @@ Public Class PrinterAnalyzer
 
         Try
 
-            ' --- 1) Analyse des jobs d'impression
+            ' Analyse des jobs d'impression
             Using searchAnalysis As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob"), jobs As ManagementObjectCollection = searchAnalysis.Get
                 For Each job As ManagementObject In jobs
 

@@ -11,12 +11,8 @@ Public Class QueueMonitor
 
     Public Function JobCount() As Integer
 
-        Dim query As String
-
-        query = "SELECT * FROM Win32_PrintJob"
-
         ' Counts every job on every printer; WMI errors propagate to the caller.
-        Using searchCount As New ManagementObjectSearcher(query), jobs As ManagementObjectCollection = searchCount.Get()
+        Using searchCount As New ManagementObjectSearcher("SELECT * FROM Win32_PrintJob"), jobs As ManagementObjectCollection = searchCount.Get()
             Return jobs.Count
         End Using
 
@@ -32,15 +28,13 @@ Public Class QueueMonitor
 
                 For Each job As ManagementObject In jobs
                     ' TimeSubmitted is a DMTF datetime string, converted here to a local DateTime.
-                    Dim Submitted As DateTime = ManagementDateTimeConverter.ToDateTime(job("TimeSubmitted").ToString())
-
                     result.Add(
                    New PrintJobInfo With {
                        .JobId = job("JobId"),
                        .PrinterName = job("Name").ToString().Split(","c)(0).Trim(),
                        .Owner = job("Owner").ToString(),
                        .DocumentName = job("Document").ToString(),
-                       .Submitted = Submitted
+                       .Submitted = ManagementDateTimeConverter.ToDateTime(job("TimeSubmitted").ToString())
                    })
 
                     job.Dispose()

@@ -3,7 +3,7 @@ Imports MailKit.Security
 Imports MimeKit
 
 Public Class MailSender
-    Public Shared Function Send(settings As MailSettings, subject As String, body As String) As Object
+    Public Shared Function Send(settings As MailSettings, subject As String, body As String) As Boolean
         ' Inactive settings return False before any address parsing or network use.
         If Not settings.Active Then Return False
 
